@@ -36,7 +36,7 @@ Module Module1
             FormatForDb = True
             Dim y As String = Year(dt)
             Dim m As String = Right("0" & Month(dt), 2)
-            Dim d As String = Right("0" & Day(dt), 2)
+            Dim d As String = Right("0" & DateAndTime.Day(dt), 2)
             DateToConvert = y & m & d
         End If
     End Function
