@@ -1,0 +1,10 @@
+#!/usr/bin/env bash
+# Builds the program and its tests, starts the SQL Server stand-in, and runs the tests under Mono
+# (under Xvfb where there is no display). Ends with "N passed, N failed".
+set -e
+root=$(cd "$(dirname "$0")/.." && pwd)
+dotnet build "$root/tests/iPMs.Tests/iPMs.Tests.vbproj" -nologo -v q
+bash "$root/stubs/sqlserver.sh"
+export MONO_IOMAP=all LANG=en_GB.UTF-8
+cd "$root/tests/iPMs.Tests/bin/Debug/net48"
+if [ -n "$DISPLAY" ]; then mono iPMs.Tests.exe; else xvfb-run -a mono iPMs.Tests.exe; fi
