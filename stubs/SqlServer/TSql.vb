@@ -100,7 +100,7 @@ Module TSql
         Dim First As String = Tokens(i).ToUpperInvariant()
         i += 1
         If First = "IF" Then
-            Dim S As New Statement With {.Condition = ReadClause(Tokens, i)}
+            Dim S As New Statement With {.Condition = ReadClause(Tokens, i, First)}
             S.Body = ParseBranch(Tokens, i)
             If i < Tokens.Count AndAlso Tokens(i).ToUpperInvariant() = "ELSE" Then
                 i += 1
@@ -111,7 +111,7 @@ Module TSql
             Throw New ArgumentException("Incorrect syntax near '" & Tokens(i - 1) & "'.")
         End If
         Dim Statement As New Statement With {.Tokens = New List(Of String) From {Tokens(i - 1)}}
-        Statement.Tokens.AddRange(ReadClause(Tokens, i))
+        Statement.Tokens.AddRange(ReadClause(Tokens, i, First))
         Return Statement
     End Function
 
@@ -124,14 +124,18 @@ Module TSql
         Return New List(Of Statement) From {ParseStatement(Tokens, i)}
     End Function
 
-    ''' <summary>The tokens up to the next statement outside parentheses and CASE ... END.</summary>
-    Private Function ReadClause(ByVal Tokens As List(Of String), ByRef i As Integer) As List(Of String)
+    ''' <summary>
+    ''' The tokens up to the next statement outside parentheses and CASE ... END; in ALTER TABLE,
+    ''' DROP and ALTER belong to the statement.
+    ''' </summary>
+    Private Function ReadClause(ByVal Tokens As List(Of String), ByRef i As Integer, ByVal First As String) As List(Of String)
         Dim Clause As New List(Of String)
         Dim Depth As Integer = 0
         Dim Cases As Integer = 0
         While i < Tokens.Count
             Dim Token As String = Tokens(i).ToUpperInvariant()
-            If Depth = 0 AndAlso Cases = 0 AndAlso (Starters.Contains(Token) OrElse Token = ";") Then Exit While
+            Dim InAlter As Boolean = First = "ALTER" AndAlso (Token = "DROP" OrElse Token = "ALTER")
+            If Depth = 0 AndAlso Cases = 0 AndAlso ((Starters.Contains(Token) AndAlso Not InAlter) OrElse Token = ";") Then Exit While
             If Token = "(" Then Depth += 1
             If Token = ")" Then Depth -= 1
             If Token = "CASE" Then Cases += 1
