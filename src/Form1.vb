@@ -148,7 +148,7 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Rereads the folder each time the form gains focus.
+    ''' Rereads the folders each time the form gains focus.
     ''' </summary>
     Private Sub Form1_Activated(sender As Object, e As EventArgs) Handles Me.Activated
 10:     Try
@@ -156,6 +156,8 @@ Public Class Form1
 30:         POCTADTFolder = OptionSettings.GetOptionSetting("POCTADTFolder", "", "")
 40:         lblPOCTADTFolder.Text = POCTADTFolder
 50:         lblPOCTADTFolder.Refresh()
+51:         iPMSLocalCopyFolder = OptionSettings.GetOptionSetting("iPMSLocalCopyFolder", "", "")
+52:         lblLocalCopy.Text = iPMSLocalCopyFolder
 60:
         Catch ex As Exception
 70:         ErrorLog.LogError("frmMain", "frmMain_Activated", Err.Erl, Err.Description, "", "")
@@ -181,6 +183,7 @@ Public Class Form1
     ''' ensured before the server starts listening.
     ''' </summary>
     Private Sub frmMain_Load(eventSender As System.Object, eventArgs As System.EventArgs) Handles MyBase.Load
+5:      CheckNewEXE(My.Application.Info.AssemblyName)
 10:     Try
 20:         INI.GetINI()
 30:         Me.Text = "NetAcquire - iPMs Interface - Version " & My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor & "." & My.Application.Info.Version.Revision
@@ -270,6 +273,20 @@ Public Class Form1
             OptionSettings.SaveOptionSetting("POCTADTFolder", POCTADTFolder, "")
         Catch ex As Exception
             ErrorLog.LogError("frmMain", "cmdSetPOCTADT_Click", Err.Erl, Err.Description, "", "")
+        End Try
+    End Sub
+
+    Private Sub cmdSetLocalCopy_Click(sender As Object, e As EventArgs) Handles cmdSetLocalCopy.Click
+        Try
+            With FolderBrowserDialog
+                .Description = "Select local copy folder location"
+                .ShowDialog()
+                iPMSLocalCopyFolder = .SelectedPath
+            End With
+            lblLocalCopy.Text = iPMSLocalCopyFolder
+            OptionSettings.SaveOptionSetting("iPMSLocalCopyFolder", iPMSLocalCopyFolder, "")
+        Catch ex As Exception
+            ErrorLog.LogError("frmMain", "cmdSetLocalCopy_Click", Err.Erl, Err.Description, "", "")
         End Try
     End Sub
 
