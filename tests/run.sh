@@ -7,4 +7,5 @@ dotnet build "$root/tests/iPMs.Tests/iPMs.Tests.vbproj" -nologo -v q
 bash "$root/stubs/sqlserver.sh"
 export MONO_IOMAP=all LANG=en_GB.UTF-8
 cd "$root/tests/iPMs.Tests/bin/Debug/net48"
-if [ -n "$DISPLAY" ]; then mono iPMs.Tests.exe; else xvfb-run -a mono iPMs.Tests.exe; fi
+# A modal dialog nobody answers would hold the run: it ends after ten minutes.
+if [ -n "$DISPLAY" ]; then timeout 600 mono iPMs.Tests.exe; else timeout 600 xvfb-run -a mono iPMs.Tests.exe; fi

@@ -23,6 +23,7 @@ Module Program
             For Each Sql As String In BuiltIns
                 Call New NpgsqlCommand(Sql, Db).ExecuteNonQuery()
             Next
+            Db.ReloadTypes()
             Dim Tables As Object = New NpgsqlCommand("SELECT count(*) FROM sysobjects WHERE xtype = 'U'", Db).ExecuteScalar()
             If Args.Length > 0 AndAlso CLng(Tables) = 0 Then
                 TSql.Run(Db, File.ReadAllText(Args(0)), New Dictionary(Of String, Object), Sub(Reader) Return)

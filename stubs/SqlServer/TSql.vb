@@ -66,7 +66,7 @@ Module TSql
                     Used.Add(Token)
                     Dim Value As Object = Nothing
                     If Not Parameters.TryGetValue(Token, Value) Then Throw New ArgumentException("Must declare the scalar variable """ & Token & """.")
-                    Command.Parameters.Add(New NpgsqlParameter With {.Value = If(IsDBNull(Value), Value, CStr(Value)), .NpgsqlDbType = NpgsqlTypes.NpgsqlDbType.Unknown})
+                    Command.Parameters.Add(New NpgsqlParameter With {.Value = Value, .NpgsqlDbType = NpgsqlTypes.NpgsqlDbType.Unknown})
                 End If
                 Token = "$" & (Used.FindIndex(Function(u) String.Equals(u, Token, StringComparison.OrdinalIgnoreCase)) + 1)
             End If
