@@ -181,7 +181,7 @@ Public Class TdsSession
         PendingDone = Nothing
         Try
             TSql.Run(Db, Sql, If(Parameters, New Dictionary(Of String, Object)), Sub(Reader) WriteResult(Reader, Done))
-        Catch ex As Exception When TypeOf ex Is PostgresException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is FormatException
+        Catch ex As Exception
             FlushDone(Done, True)
             WriteError(If(TryCast(ex, PostgresException)?.MessageText, ex.Message))
             WriteDone(If(IsRpc, DoneProc, DoneToken), DoneError, 0)

@@ -1,7 +1,3 @@
-Imports System.Reflection
-Imports System.Xml.Linq
-Imports iPMs.BusinessLogicLayer.SystemObjects
-
 ''' <summary>HL7 messages as the patient administration system sends them, and the lab's settings.</summary>
 Module Fixtures
     Public Function Adt(ByVal Chart As String, ByVal ControlID As String, Optional ByVal Surname As String = "Sample", Optional ByVal Entity As String = "0000000000000",

@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>The form's database jobs, run as the program runs them, with a TCP client as the sender.</summary>
 Module FormDatabaseTests
 

@@ -1,5 +1,3 @@
-Imports iPMs.BusinessLogicLayer.SystemObjects
-
 ''' <summary>HL7OptionInUse through INI and the SQL Server stand-in.</summary>
 Module HL7OptionInUseTests
 

@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>
 ''' Runs every Public Shared Sub of the *Tests modules in order, on this (UI) thread, and ends with
 ''' "N passed, N failed". Run with the argument "exit" it is the program that File > Exit must end.
