@@ -133,11 +133,11 @@ Public Class TdsSession
         DoBatch(CStr(Values(0)), Parameters)
     End Sub
 
-    ''' <summary>A parameter's TYPE_INFO and value: nvarchar, varchar or int; NULL as DBNull.</summary>
+    ''' <summary>A parameter's TYPE_INFO and value, nvarchar (up to nvarchar(max)); NULL as DBNull.</summary>
     Private Shared Function ReadValue(ByVal Reader As BinaryReader) As Object
         Dim Type As Byte = Reader.ReadByte()
         Select Case Type
-            Case &HE7, &HA7, &HEF, &HAF
+            Case &HE7
                 Dim MaxLength As UShort = Reader.ReadUInt16()
                 Reader.ReadBytes(5)
                 Dim Bytes As Byte()
@@ -155,16 +155,7 @@ Public Class TdsSession
                     If Length = &HFFFF Then Return DBNull.Value
                     Bytes = Reader.ReadBytes(Length)
                 End If
-                Return If(Type = &HE7 OrElse Type = &HEF, Encoding.Unicode.GetString(Bytes), Encoding.Latin1.GetString(Bytes))
-            Case &H26
-                Reader.ReadByte()
-                Select Case Reader.ReadByte()
-                    Case 0 : Return DBNull.Value
-                    Case 1 : Return Reader.ReadByte()
-                    Case 2 : Return Reader.ReadInt16()
-                    Case 4 : Return Reader.ReadInt32()
-                    Case Else : Return Reader.ReadInt64()
-                End Select
+                Return Encoding.Unicode.GetString(Bytes)
             Case Else
                 Throw New InvalidDataException("Parameter type " & Type & " is not supported.")
         End Select
@@ -204,7 +195,7 @@ Public Class TdsSession
         PendingDone = Nothing
     End Sub
 
-    ''' <summary>Text as NVARCHAR, integers as INT (bigint as BIGINT), dates as DATETIME, bits as BIT.</summary>
+    ''' <summary>Text as NVARCHAR, integers as INT (bigint as BIGINT), dates as DATETIME.</summary>
     Private Sub WriteResult(ByVal Reader As NpgsqlDataReader, ByVal Done As Byte)
         FlushDone(Done, True)
         Dim Count As Long = Reader.RecordsAffected
@@ -219,7 +210,6 @@ Public Class TdsSession
                     Case TypeCode.Int16, TypeCode.Int32 : Output.Write(New Byte() {&H26, 4})
                     Case TypeCode.Int64 : Output.Write(New Byte() {&H26, 8})
                     Case TypeCode.DateTime : Output.Write(New Byte() {&H6F, 8})
-                    Case TypeCode.Boolean : Output.Write(New Byte() {&H68, 1})
                     Case Else
                         Output.Write(New Byte() {&HE7, &H40, &H1F})
                         Output.Write(Collation)
@@ -254,9 +244,6 @@ Public Class TdsSession
                     Output.Write(CInt((Time.Date - New DateTime(1900, 1, 1)).TotalDays))
                     Output.Write(CUInt(Math.Round(Time.TimeOfDay.TotalMilliseconds * 0.3)))
                 End If
-            Case TypeCode.Boolean
-                Output.Write(CByte(If(IsNull, 0, 1)))
-                If Not IsNull Then Output.Write(CByte(If(CBool(Value), 1, 0)))
             Case Else
                 If IsNull Then
                     Output.Write(&HFFFFUS)
