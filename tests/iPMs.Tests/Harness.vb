@@ -103,10 +103,6 @@ Module Harness
         Return CStr(Program.GetType("iPMs.OptionSettings").GetMethod("GetOptionSetting").Invoke(Nothing, {Description, DefaultValue, ""}))
     End Function
 
-    Public Function ModuleValue(ByVal Name As String) As Object
-        Return Program.GetType("iPMs.Module1").GetField(Name).GetValue(Nothing)
-    End Function
-
     Public Sub Exec(ByVal Sql As String, ByVal ParamArray Parameters As SqlParameter())
         Check(INI.ExecuteNonQuery(Data.CommandType.Text, Sql, Parameters), "to run " & Sql)
     End Sub
