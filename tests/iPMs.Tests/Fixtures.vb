@@ -36,9 +36,4 @@ Module Fixtures
             File.WriteAllText(IniFile, Original)
         End Try
     End Sub
-
-    ''' <summary>The form gains focus.</summary>
-    Public Sub Activate(ByVal Form As Form)
-        GetType(Form).GetMethod("OnActivated", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Form, {EventArgs.Empty})
-    End Sub
 End Module

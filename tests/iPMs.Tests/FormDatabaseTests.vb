@@ -93,7 +93,7 @@ Module FormDatabaseTests
                                SaveOption("POCTADTFolder", AdtFolder)
                                SaveOption("iPMSLocalCopyFolder", NewFolder())
                                Dim Form As Form1 = StartForm()
-                               Activate(Form)
+                               WaitFor(Function() Find(Of Label)(Form, "lblPOCTADTFolder").Text = AdtFolder, "the POCT ADT folder loaded as the form is activated")
                                Dim Message As String = CalritoPoctAdt("T400", "CTRL400")
                                Dim ControlID As Long = CLng(Val(GetOption("POCTNextControlID", "0"))) + 1
                                Using Host As New Sender()
@@ -159,8 +159,11 @@ Module FormDatabaseTests
         Equal(Folder, Find(Of Label)(Form, "lblPOCTADTFolder").Text, "folder shown")
         Equal(Folder, GetOption("POCTADTFolder", ""), "folder saved")
         SaveOption("POCTADTFolder", "elsewhere")
-        Activate(Form)
-        Equal("elsewhere", Find(Of Label)(Form, "lblPOCTADTFolder").Text, "folder shown after activation")
+        Dim Other As New Form
+        Other.Show()
+        WaitFor(Function() Windows.Forms.Form.ActiveForm Is Other, "another window to take focus")
+        Form.Activate()
+        WaitFor(Function() Find(Of Label)(Form, "lblPOCTADTFolder").Text = "elsewhere", "the folder shown as the form gains focus again")
     End Sub
 
     Public Sub ExitEndsTheProgram()
