@@ -158,10 +158,12 @@ Module FormDatabaseTests
         Find(Of Button)(Form, "cmdSetPOCTADT").PerformClick()
         Equal(Folder, Find(Of Label)(Form, "lblPOCTADTFolder").Text, "folder shown")
         Equal(Folder, GetOption("POCTADTFolder", ""), "folder saved")
-        SaveOption("POCTADTFolder", "elsewhere")
-        Dim Other As New Form
+        WaitFor(Function() Windows.Forms.Form.ActiveForm Is Form, "the form to have focus back from the dialog")
+        Dim Other As New Form, Deactivated As Boolean = False
+        AddHandler Form.Deactivate, Sub() Deactivated = True
         Other.Show()
-        WaitFor(Function() Windows.Forms.Form.ActiveForm Is Other, "another window to take focus")
+        WaitFor(Function() Deactivated, "another window to take focus")
+        SaveOption("POCTADTFolder", "elsewhere")
         Form.Activate()
         WaitFor(Function() Find(Of Label)(Form, "lblPOCTADTFolder").Text = "elsewhere", "the folder shown as the form gains focus again")
     End Sub
