@@ -22,8 +22,8 @@ Public Class RawData
     End Property
 
     Public Sub Save()
-        If m_Data.Length > 4000 Then
-            m_Data = m_Data.Substring(0, 4000)
+        If m_Data.Length > 2000 Then
+            m_Data = m_Data.Substring(0, 2000)
         End If
         Dim vSQL As String = "INSERT INTO RawIPMs (Data) VALUES ('" & AddTicks(m_Data) & "')"
         Using DbCnxn As New Data.OleDb.OleDbConnection(CnxnString)

@@ -52,6 +52,11 @@ Module FormDatabaseTests
             Equal(1L, Count("SELECT count(*) n FROM PatientIFs WHERE Chart = @Chart", P("@Chart", "T100")), "rows for the chart")
             Patient = Row("SELECT * FROM PatientIFs WHERE Chart = @Chart", P("@Chart", "T100"))
             Equal("Other|0", Patient("PatSurName") & "|" & Patient("NewEntry"), "surname and new entry after the update")
+
+            Dim Alerts As String = Adt("T100", "CTRL102") & String.Concat(Enumerable.Repeat(vbCr & "OBX|1|TX|ALERT||MRSA^^CLIN||||||A|20121011000000||", 50))
+            Host.Send(Alerts)
+            Check(Host.ReadAck() IsNot Nothing, "an acknowledgment of a message over 2000 characters")
+            Equal(1L, Count("SELECT count(*) n FROM RawIPMs WHERE Data = @Data", P("@Data", Alerts.Substring(0, 2000))), "its first 2000 characters kept")
         End Using
     End Sub
 
