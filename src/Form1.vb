@@ -266,7 +266,7 @@ Public Class Form1
         Try
             With FolderBrowserDialog
                 .Description = "Select POCT ADT folder location"
-                .ShowDialog()
+                If .ShowDialog() <> DialogResult.OK Then Exit Sub
                 POCTADTFolder = .SelectedPath
             End With
             lblPOCTADTFolder.Text = POCTADTFolder
@@ -280,7 +280,7 @@ Public Class Form1
         Try
             With FolderBrowserDialog
                 .Description = "Select local copy folder location"
-                .ShowDialog()
+                If .ShowDialog() <> DialogResult.OK Then Exit Sub
                 iPMSLocalCopyFolder = .SelectedPath
             End With
             lblLocalCopy.Text = iPMSLocalCopyFolder

@@ -163,6 +163,10 @@ Module FormDatabaseTests
         Find(Of Button)(Form, "cmdSetPOCTADT").PerformClick()
         Equal(Folder, Find(Of Label)(Form, "lblPOCTADTFolder").Text, "folder shown")
         Equal(Folder, GetOption("POCTADTFolder", ""), "folder saved")
+        PresetFolder(Form, NewFolder())
+        AnswerDialog(Form, Button:="Cancel")
+        Find(Of Button)(Form, "cmdSetPOCTADT").PerformClick()
+        Equal(Folder & "|" & Folder, Find(Of Label)(Form, "lblPOCTADTFolder").Text & "|" & GetOption("POCTADTFolder", ""), "folder shown and saved after a cancelled dialog")
         WaitFor(Function() Windows.Forms.Form.ActiveForm Is Form, "the form to have focus back from the dialog")
         Dim Other As New Form, Deactivated As Boolean = False
         AddHandler Form.Deactivate, Sub() Deactivated = True

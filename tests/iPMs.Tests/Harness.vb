@@ -58,14 +58,14 @@ Module Harness
         Dialog.SelectedPath = Folder
     End Sub
 
-    ''' <summary>Answers the next modal dialog as a user would: types Text, if given, and presses OK.</summary>
-    Public Sub AnswerDialog(ByVal Main As Form, Optional ByVal Text As String = Nothing)
+    ''' <summary>Answers the next modal dialog as a user would: types Text, if given, and presses Button.</summary>
+    Public Sub AnswerDialog(ByVal Main As Form, Optional ByVal Text As String = Nothing, Optional ByVal Button As String = "OK")
         Dim Timer As New Timer With {.Interval = 200}
         AddHandler Timer.Tick, Sub()
                                    For Each Dialog As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot Main AndAlso f.Visible).ToArray()
                                        Timer.Stop()
                                        If Text IsNot Nothing Then Dialog.Controls.OfType(Of TextBox)().First().Text = Text
-                                       Dialog.Controls.OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()
+                                       Dialog.Controls.OfType(Of Button)().First(Function(b) b.Text = Button).PerformClick()
                                    Next
                                End Sub
         Timer.Start()
