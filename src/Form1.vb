@@ -232,6 +232,7 @@ Public Class Form1
 40:             txtPort.Text = Port
 50:
             End If
+55:         svr.Close()
 60:         svr = New NetAcquireSocket.MessageServer(txtIP.Text, txtPort.Text)
 70:         OptionSettings.SaveOptionSetting("iPMsPort", txtPort.Text, "")
 80:
@@ -253,6 +254,7 @@ Public Class Form1
 50:             txtIP.Text = iPadd
 60:
             End If
+65:         svr.Close()
 70:         svr = New NetAcquireSocket.MessageServer(txtIP.Text, txtPort.Text)
 80:
         Catch ex As Exception

@@ -37,9 +37,6 @@ End Class
 Public Class MessageServer
     Private Const StartBlock As Byte = 11
     Private Const EndBlock As Byte = 28
-    ''' <summary>The server of this process that listened last; a new one closes it.</summary>
-    Private Shared Listening As MessageServer
-
     Private ReadOnly Context As SynchronizationContext = SynchronizationContext.Current
     Private ReadOnly Creator As Thread = Thread.CurrentThread
     Private ReadOnly Hosts As New List(Of HostInfo)
@@ -59,13 +56,9 @@ Public Class MessageServer
         If Not IPAddress.TryParse(Address, IP) Then
             IP = Dns.GetHostAddresses(Address).First(Function(a) a.AddressFamily = AddressFamily.InterNetwork)
         End If
-        SyncLock GetType(MessageServer)
-            If Listening IsNot Nothing Then Listening.Close()
-            Listener = New TcpListener(IP, CInt(Port))
-            Listener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
-            Listener.Start()
-            Listening = Me
-        End SyncLock
+        Listener = New TcpListener(IP, CInt(Port))
+        Listener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
+        Listener.Start()
         Dim Acceptor As New Thread(AddressOf AcceptLoop) With {.IsBackground = True}
         Acceptor.Start()
     End Sub
@@ -84,9 +77,9 @@ Public Class MessageServer
         End SyncLock
     End Function
 
-    ''' <summary>Stops listening and closes the connections, raising ConnectionClosed for each.</summary>
-    Private Sub Close()
-        Listener.Stop()
+    ''' <summary>Stops listening, if it listens, and closes the connections, raising ConnectionClosed for each.</summary>
+    Public Sub Close()
+        If Listener IsNot Nothing Then Listener.Stop()
         For Each Host As HostInfo In ConnectedHosts()
             Drop(Host)
         Next

@@ -139,13 +139,14 @@ Module FormDatabaseTests
         End Using
         Using Host As New Sender(TestPort + 1)
             WaitFor(Function() Hosts.Items.Count = 1, "a host on the new port")
+            AnswerDialog(Form, "localhost")
+            Menu(Form, "IPToolStripMenuItem").PerformClick()
+            Equal(0, Hosts.Items.Count, "hosts once the server at the old address closed")
         End Using
         AnswerDialog(Form, "70000")
         Menu(Form, "PortToolStripMenuItem").PerformClick()
         Equal(CStr(TestPort + 1), Find(Of TextBox)(Form, "txtPort").Text, "port kept after an entry out of range")
 
-        AnswerDialog(Form, "localhost")
-        Menu(Form, "IPToolStripMenuItem").PerformClick()
         AnswerDialog(Form, " ")
         Menu(Form, "IPToolStripMenuItem").PerformClick()
         Equal("localhost", Find(Of TextBox)(Form, "txtIP").Text, "address shown, kept after a blank entry")

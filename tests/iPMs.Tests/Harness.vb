@@ -1,6 +1,7 @@
 ''' <summary>
 ''' Runs every Public Shared Sub of the *Tests modules in order, on this (UI) thread, and ends with
 ''' "N passed, N failed". Run with the argument "exit" it is the program that File > Exit must end.
+''' After each test its forms close, and their servers with them, as when the program ends.
 ''' </summary>
 Module Harness
     Public Const TestPort As Integer = 50120
@@ -26,6 +27,7 @@ Module Harness
                 Console.WriteLine("FAIL " & Test.DeclaringType.Name & "." & Test.Name & ": " & ex.InnerException.ToString())
             End Try
             For Each Open As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+                If TypeOf Open Is Form1 Then DirectCast(Open, Form1).svr.Close()
                 Open.Dispose()
             Next
         Next

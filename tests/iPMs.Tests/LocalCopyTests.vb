@@ -14,6 +14,7 @@ Module LocalCopyTests
                                Find(Of Button)(Form, "cmdSetLocalCopy").PerformClick()
                                Equal(Folder & "|" & Folder, Find(Of Label)(Form, "lblLocalCopy").Text & "|" & GetOption("iPMSLocalCopyFolder", ""), "folder shown and saved after a cancelled dialog")
                                SaveOption("POCTADTFolder", NewFolder())
+                               Form.svr.Close()
                                Dim Restarted As Form1 = StartForm()
                                WaitFor(Function() Find(Of Label)(Restarted, "lblLocalCopy").Text = Folder, "the folder loaded as the form is activated")
                                Dim Message As String = CalritoPoctAdt("T700", "CTRL700")
