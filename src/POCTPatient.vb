@@ -285,7 +285,7 @@ Public Class POCTPatient
         vSQL = "SELECT TOP 1 COALESCE(Forename, '') Forename, COALESCE(Surname, '') " & _
                 "Surname, COALESCE(AlternateID, '') AlternateID, " & _
                 "COALESCE(AccountNo, '') AccountNo, COALESCE(Visit, '') Visit, " & _
-                "COALESCE(Sex, '') Sex, COALESCE(DoB, '') DoB, COALESCE(Location, '') " & _
+                "COALESCE(Sex, '') Sex, DoB, COALESCE(Location, '') " & _
                 "Location, COALESCE(Doctor, '') Doctor " & _
                 "FROM POCTPatients WHERE Chart = '" & AddTicks(Chart) & "'"
 
@@ -317,7 +317,7 @@ Public Class POCTPatient
         vSQL = "SELECT TOP 1 COALESCE(Forename, '') Forename, COALESCE(Surname, '') " & _
                 "Surname, COALESCE(AlternateID, '') AlternateID, " & _
                 "COALESCE(AccountNo, '') AccountNo, COALESCE(Visit, '') Visit, " & _
-                "COALESCE(Sex, '') Sex, COALESCE(DoB, '') DoB, COALESCE(Location, '') " & _
+                "COALESCE(Sex, '') Sex, DoB, COALESCE(Location, '') " & _
                 "Location, COALESCE(Doctor, '') Doctor " & _
                 "FROM POCTPatient" & LiveOrTemp & " WHERE Chart = '" & AddTicks(Chart) & "'"
 

@@ -38,7 +38,7 @@ Module POCTSend
         Dim strPID As String = ""
         With P
             strPID = "PID|||" & .Chart & "|" & .PatAlternateID & "|" & .Surname & "^" & .ForeName & "^||" & _
-            CDate(.DateOfBirth).ToString("yyyyMMdd") & "|" & .Sex & "||||||||" & vbCrLf
+            If(IsDate(.DateOfBirth), CDate(.DateOfBirth).ToString("yyyyMMdd"), "") & "|" & .Sex & "||||||||" & vbCrLf
         End With
 
         Return strPID

@@ -31,9 +31,15 @@ Module RuleTests
     Public Sub PoctSaveStoresNullForAnInvalidDateOfBirthAndUpdatesByChart()
         INI.GetINI()
         Exec("DELETE FROM POCTPatientTemp WHERE Chart = @Chart", P("@Chart", "T600"))
+        Exec("DELETE FROM POCTPatientLive WHERE Chart = @Chart", P("@Chart", "T600"))
         Dim Patient As New POCTPatient With {.Chart = "T600", .Surname = "S", .DateOfBirth = "not a date"}
         Patient.Save("Temp")
         Check(IsDBNull(Row("SELECT DoB FROM POCTPatientTemp WHERE Chart = @Chart", P("@Chart", "T600"))("DoB")), "a NULL date of birth")
+        Patient.Save("Live")
+        Dim Folder As String = NewFolder()
+        Program.GetType("iPMs.Module1").GetField("POCTADTFolder").SetValue(Nothing, Folder)
+        Program.GetType("iPMs.POCTSend").GetMethod("SendToADT").Invoke(Nothing, {"T600", "A01", "600"})
+        Equal("PID|||T600||S^^|||||||||||", File.ReadAllLines(Path.Combine(Folder, "A0600.txt"))(2), "PID sent with no date of birth")
         Patient.DateOfBirth = "21/07/1982"
         Patient.Save("Temp")
         Equal(1L, Count("SELECT count(*) n FROM POCTPatientTemp WHERE Chart = @Chart", P("@Chart", "T600")), "rows")
