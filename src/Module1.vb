@@ -115,9 +115,9 @@ guerr:
             If Not FolderExists(localDayFolder) Then
                 Directory.CreateDirectory(localDayFolder)
             End If
-            Dim MBNew As New StreamWriter(localDayFolder & "\" & FileName)
-            MBNew.Write(MBFile)
-            MBNew.Close()
+            Using MBNew As New StreamWriter(localDayFolder & "\" & FileName)
+                MBNew.Write(MBFile)
+            End Using
             FileName = localDayFolder & "\" & FileName
             Saved = True
             Return Saved

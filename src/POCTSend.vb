@@ -16,9 +16,9 @@ Module POCTSend
         'create a file to write to.
         fil = File.CreateText(POCTADTFolder & "\" & strFilename)
 
-        fil.Write(strMessage)
-
-        fil.Close()
+        Using fil
+            fil.Write(strMessage)
+        End Using
 
     End Sub
 
