@@ -112,7 +112,7 @@ Public Class INI
 
     ''' <summary>
     ''' Returns an open reader. Its connection closes only when the caller closes the reader. Any
-    ''' exception is swallowed and Nothing is returned.
+    ''' exception is logged and Nothing is returned.
     ''' </summary>
     Public Shared Function ExecuteDataReader( _
         ByVal CommandType As System.Data.CommandType, _
@@ -141,6 +141,7 @@ Public Class INI
 140:        ExecuteDataReader = Reader
 
         Catch objError As Exception
+            ErrorLog.LogError("INI", "ExecuteDataReader", Erl(), Err.Description, CommandText, "")
 160:        SqlConnectionObject.Close()
 170:        SqlConnectionObject = Nothing
 180:        SqlCommandObject = Nothing
@@ -178,6 +179,7 @@ Public Class INI
             ExecuteDataReader = SqlCommandObject.ExecuteReader(CommandBehavior.CloseConnection)
 
         Catch objError As Exception
+            ErrorLog.LogError("INI", "ExecuteDataReader", Erl(), Err.Description, CommandText, "")
             SqlConnectionObject.Close()
             ExecuteDataReader = Nothing
         End Try
@@ -186,7 +188,7 @@ Public Class INI
 
 
     ''' <summary>
-    ''' Returns False on any exception, which is swallowed. The rows-affected count is discarded, so
+    ''' Returns False on any exception, which is logged. The rows-affected count is discarded, so
     ''' a statement that matches nothing still returns True.
     ''' </summary>
     Public Shared Function ExecuteNonQuery( _
@@ -219,6 +221,7 @@ Public Class INI
 150:        ExecuteNonQuery = True
 
         Catch objError As Exception
+            ErrorLog.LogError("INI", "ExecuteNonQuery", Erl(), Err.Description, CommandText, "")
 170:        SqlConnectionObject.Close()
 180:        SqlConnectionObject = Nothing
 190:        SqlCommandObject = Nothing
@@ -252,6 +255,7 @@ Public Class INI
             ExecuteNonQuery = True
 
         Catch objError As Exception
+            ErrorLog.LogError("INI", "ExecuteNonQuery", Erl(), Err.Description, CommandText, "")
             ' Closing a connection that never opened does not throw, so this line is reached
             ' safely when Open fails.
             SqlConnectionObject.Close()
