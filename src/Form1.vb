@@ -118,7 +118,6 @@ Public Class Form1
 10:     Try
 20:         Dim DateString As String = Format(Now(), "dd/MM/yy HH:mm:ss")
 30:         If hostsComboBox.Items.Count > 0 Then
-40:             Dim Host As NetAcquireSocket.HostInfo = DirectCast(Me.hostsComboBox.SelectedItem, NetAcquireSocket.HostInfo)
 50:             If Direction = "<" Then
 60:                 Me.lstInfo.Items.Insert(0, String.Format("{0} Message: {1}", DateString, Message))
 70:
