@@ -48,8 +48,6 @@ Module Module1
     Public Sub CheckNewEXE(ByVal NameOfExe As String)
 10:     Dim Current_Name As String
 20:     Dim Name_Taken_From_Folder As String
-30:     Dim lErrLineNumber As Integer
-40:     Dim sErrDescription As String
 50:     On Error GoTo guerr
 60:     Dim NameChangeRequired As Boolean = False
 70:     Current_Name = UCase(Application.ExecutablePath.Substring(InStrRev(Application.ExecutablePath, "\"), (Application.ExecutablePath.Length - (InStrRev(Application.ExecutablePath, "\")))))

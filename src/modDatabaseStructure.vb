@@ -49,7 +49,6 @@ Module modDatabaseStructure
             End Using
 80:
         Catch Ex As Exception
-90:         Dim intErl As Integer = Erl()
 100:        Dim strError As String = Ex.Message
 110:        ErrorLog.LogError("modDatabaseStructure", "EnsureColumnExists", Erl(), strError, strDDL, "")
 120:
