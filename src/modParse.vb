@@ -289,10 +289,8 @@ Module modParse
     ''' saves to Temp then Live, then sends. A failure returns False without undoing earlier saves.
     ''' </summary>
     Private Function UpdatePOCT(ByVal Px As PatientIF, ByVal ADT As String, ByVal SeqNo As String) As Boolean
-        Dim ErrorMsg As String
         UpdatePOCT = True
         Try
-            Dim MsgADT As String = ADT
             If Px.Entity = "01" Or Px.Entity = "CGH" Then
                 Dim PtPOCT As New POCTPatient
                 PtPOCT.Load(Px.Chart, "Temp")
@@ -308,12 +306,11 @@ Module modParse
                     .Doctor = Px.Clinician
                     .Save("Temp")
                     .Save("Live")
-                    Call POCTSend.SendToADT(Px.Chart, MsgADT, SeqNo)
+                    Call POCTSend.SendToADT(Px.Chart, ADT, SeqNo)
                 End With
             End If
         Catch ex As Exception
             ErrorLog.LogError("frmMain", "UpdatePOCT", Err.Erl, Err.Description, "", "")
-            ErrorMsg = Now.ToString & " Failure " & ex.Message
             UpdatePOCT = False
         End Try
     End Function
