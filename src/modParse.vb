@@ -19,7 +19,7 @@ Module modParse
         Const MESSAGE_TYPE_IN As Integer = 8
 
         Try
-            Dim TempHL7Msg As String = ""
+            Dim MessageType As String = ""
             Dim SeqNo As String = ""
             Dim Px As New PatientIF
             Dim HL7Option As New BusinessLogicLayer.SystemObjects.HL7OptionInUse
@@ -33,7 +33,7 @@ Module modParse
                 ' match.
                 Select Case UCase(ItemsVar(0).Trim)
                     Case "MSH"
-                        TempHL7Msg = ItemsVar(MESSAGE_TYPE_IN)
+                        MessageType = ItemsVar(MESSAGE_TYPE_IN)
                         Px.Entity = ItemsVar(ENTITY_ID)
                         SeqNo = ItemsVar(SEQ_NO)
                     Case "EVN"
@@ -68,7 +68,7 @@ Module modParse
                         Px.Clinician = GetClinician(ItemsVar(9))
                 End Select
             Next
-            If Left(TempHL7Msg, 4) = "ADT^" Then
+            If Left(MessageType, 4) = "ADT^" Then
                 ' At SOLRILIX, addresses are blanked before Save, so none is stored.
                 If UCase(LabName) = "SOLRILIX" Then
                     Px.Address0 = ""
@@ -82,7 +82,7 @@ Module modParse
                     ' whatever UpdatePOCT returns.
                     If HL7Option.GetHL7OptionInUse(Px.Ward, "WARD", "POCT", "") Then
                         ' Substring(4) passes the part after "ADT^", e.g. "ADT^A01" gives "A01".
-                        UpdatePOCT(Px, TempHL7Msg.Substring(4), SeqNo)
+                        UpdatePOCT(Px, MessageType.Substring(4), SeqNo)
                         Dim Key As Guid = guid.NewGuid
                         Dim MBStr As String = Key.ToString.Replace("-", "")
                         Dim FileNm As String = MBStr & ".HL7"
